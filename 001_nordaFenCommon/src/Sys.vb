@@ -221,12 +221,49 @@ Public Module Sys
         End If
     End Sub
 
+    ''' <summary>
+    ''' Writes the pending licence values where LoadLicenseConfig reads them. LICENSEFULL is not
+    ''' stored.
+    ''' </summary>
     Public Sub SaveLicenseConfig(Optional ByVal apply As Boolean = False)
-
+        My.Computer.Registry.SetValue(REGISTRYPATH, "LicenseKey", LICENSEKEY_NEW)
+        My.Computer.Registry.SetValue(REGISTRYPATH, "LicenseOwner", LICENSEREGISTREE_NEW)
+        My.Computer.Registry.SetValue(REGISTRYPATH, "LicenseQuantity", LICENSEQUANTITY_NEW)
+        ' The round-trip form keeps fractions of a second, so two saves in one second differ.
+        My.Computer.Registry.SetValue(REGISTRYPATH, "LastUpdate", Now.ToString("o"))
+        If apply Then ApplyLicenseConfig()
     End Sub
 
+    ''' <summary>
+    ''' Writes every pending value where LoadConfig reads it, Booleans and Integers as their text,
+    ''' then the licence values, which stamps LastUpdate.
+    ''' </summary>
     Public Sub SaveConfig(Optional ByVal apply As Boolean = False)
-
+        My.Computer.Registry.SetValue(REGISTRYPATH, "UseExcel", USEEXCEL_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATH, "UseOutlook", USEOUTLOOK_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATH, "UsePowerpoint", USEPOWERPOINT_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATH, "UseWord", USEWORD_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATH, "UseMacpac", USEMACPAC_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATH, "UseNativeND", USENATIVEND_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATH, "UseContactEase", USECONTACTEASE_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATH, "UseRecovery", USERECOVERY_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATH, "TimeoutND", TIMEOUTND_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATHEXCEL, "ForceCompatability", FORCEEXCELCOMPATABILITY_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATHEXCEL, "UseInsertND", USEEXCELINSERTND_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATHOUTLOOK, "SetPrivateConfMail", SETPRIVATECONFMAIL_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATHOUTLOOK, "SetPrivateConfContact", SETPRIVATECONFCONTACT_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATHOUTLOOK, "TimeInterval", TIMERINTERVAL_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATHOUTLOOK, "UseSync", USEOUTLOOKSYNC_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATHOUTLOOK, "UseInsertND", USEOUTLOOKINSERTND_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATHOUTLOOK, "SetPrivateConfMailFolders", SETPRIVATECONFMAILFOLDERS_NEW, RegistryValueKind.MultiString)
+        My.Computer.Registry.SetValue(REGISTRYPATHOUTLOOK, "SetPrivateConfContactFolders", SETPRIVATECONFCONTACTFOLDERS_NEW, RegistryValueKind.MultiString)
+        My.Computer.Registry.SetValue(REGISTRYPATHPOWERPOINT, "ForceCompatability", FORCEPOWERPTCOMPATABILITY_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATHPOWERPOINT, "UseInsertND", USEPOWERPOINTINSERTND_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATHWORD, "ForceCompatability", FORCEWORDCOMPATABILITY_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATHWORD, "UseInsertND", USEWORDINSERTND_NEW.ToString)
+        My.Computer.Registry.SetValue(REGISTRYPATHWORD, "UseNewMacpac", USEWORDNEWMACPAC_NEW.ToString)
+        SaveLicenseConfig(False)
+        If apply Then ApplyConfig()
     End Sub
 
     Public Sub ApplyLicenseConfig()
@@ -369,15 +406,16 @@ Public Module Sys
     ''' <summary>
     ''' Returns True only when the stored LastUpdate is strictly later than fromwhen. If fromwhen is
     ''' empty, the stamp from the last LoadConfig is used. Both stamps go through Date.Parse under
-    ''' the current culture, and a FormatException from it propagates.
+    ''' the current culture. With no stamp stored the result is False; a stamp stored since a load
+    ''' that found none counts as a change.
     ''' </summary>
     Public Function IsConfigChanged(Optional ByVal fromwhen As String = Nothing) As Boolean
         IsConfigChanged = False
         If String.IsNullOrEmpty(fromwhen) Then fromwhen = LASTUPDATE
         Dim currentLastUpdate As String = My.Computer.Registry.GetValue(REGISTRYPATH, "LastUpdate", "")
-        ' GetValue returns Nothing when the key is absent. If either stamp is Nothing, the result
-        ' stays False.
-        If Not fromwhen Is Nothing And Not currentLastUpdate Is Nothing Then
+        ' GetValue returns Nothing when the key is absent and "" when the value is missing.
+        If Not String.IsNullOrEmpty(currentLastUpdate) Then
+            If String.IsNullOrEmpty(fromwhen) Then Return True
             Dim dLast As Date = Date.Parse(fromwhen)
             Dim dCurrent As Date = Date.Parse(currentLastUpdate)
             If dLast < dCurrent Then
@@ -396,7 +434,12 @@ Public Module Sys
     End Function
 
     Public Function GenerateHash(ByVal AppName As String, ByVal PrivateKey As String, ByVal S1 As String, ByVal S2 As String, ByVal I1 As Integer) As String
-        GenerateHash = ""
+        ' An HMAC-SHA256 keyed by PrivateKey, given as five groups of four hexadecimal digits.
+        Using hmac As New System.Security.Cryptography.HMACSHA256(System.Text.Encoding.UTF8.GetBytes(PrivateKey))
+            Dim hash As Byte() = hmac.ComputeHash(System.Text.Encoding.UTF8.GetBytes(AppName & vbNullChar & S1 & vbNullChar & S2 & vbNullChar & I1))
+            Dim hex As String = BitConverter.ToString(hash, 0, 10).Replace("-", "")
+            GenerateHash = String.Join("-", Enumerable.Range(0, 5).Select(Function(i) hex.Substring(i * 4, 4)))
+        End Using
     End Function
 
     ''' <summary>
