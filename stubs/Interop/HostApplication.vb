@@ -60,8 +60,8 @@ Namespace OfficeStandIn
         Private Function Attach(ByVal doc As HostDocument, ByVal name As String, ByVal fullName As String, ByVal format As Integer) As HostDocument
             doc.Owner = Me
             doc.Name = name
-            doc.FullName = If(fullName = "", name, fullName)
-            doc.Path = If(fullName = "", "", IO.Path.GetDirectoryName(fullName))
+            doc.FullName = If(fullName = "", name, WindowsPath(fullName))
+            doc.Path = If(fullName = "", "", WindowsPath(IO.Path.GetDirectoryName(fullName)))
             doc.Format = format
             OpenDocuments.Add(doc)
             Return doc
@@ -130,8 +130,8 @@ Namespace OfficeStandIn
             If Owner.BeforeSave(Me, saveAsUI) Then Exit Sub
             Dim full As String = IO.Path.GetFullPath(fileName)
             File.WriteAllText(full, Text)
-            FullName = full
-            Path = IO.Path.GetDirectoryName(full)
+            FullName = WindowsPath(full)
+            Path = WindowsPath(IO.Path.GetDirectoryName(full))
             Name = IO.Path.GetFileName(full)
             Format = fileFormat
             Saved = True
@@ -146,6 +146,13 @@ Namespace OfficeStandIn
             Owner.OpenDocuments.Add(Me)
         End Sub
     End Class
+
+    Friend Module Paths
+        ''' <summary>A path as Office on Windows gives it, with backslashes (MONO_IOMAP maps them back).</summary>
+        Friend Function WindowsPath(ByVal path As String) As String
+            Return path.Replace(IO.Path.DirectorySeparatorChar, "\"c)
+        End Function
+    End Module
 
     Public Class VBE
         Public ReadOnly Property VBProjects As New List(Of VBProject)
