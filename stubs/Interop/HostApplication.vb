@@ -68,9 +68,8 @@ Namespace OfficeStandIn
         End Function
     End Class
 
-    ''' <summary>An open document of a host; for Connect's late-bound calls, a Documents collection.</summary>
+    ''' <summary>The open documents of a host, as Connect's late-bound calls reach them.</summary>
     Public Class Documents(Of T As HostDocument)
-        Implements IEnumerable(Of T)
         Private ReadOnly host As HostApplication
 
         Friend Sub New(ByVal host As HostApplication)
@@ -83,20 +82,8 @@ Namespace OfficeStandIn
             End Get
         End Property
 
-        Public Function Add() As T
-            Return host.Add()
-        End Function
-
         Public Function Open(ByVal FileName As String) As T
             Return host.Open(FileName)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
-            Return host.OpenDocuments.Cast(Of T)().GetEnumerator()
-        End Function
-
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return GetEnumerator()
         End Function
     End Class
 

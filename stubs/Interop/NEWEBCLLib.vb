@@ -1,5 +1,5 @@
 ' Stand-in for the ND client (NEWEBCLLib): a small working document store in the folder named by
-' NDSTORE (default: ndstore under the temp folder). Each upload is kept as a new version.
+' NDSTORE (default: ndstore under TEMP). Each upload is kept as a new version.
 Namespace NEWEBCLLib
     Public Enum AsyncStatus
         ndCanceled = 1
@@ -8,10 +8,11 @@ Namespace NEWEBCLLib
     Public Class ndActiveDoc
         Private status As AsyncStatus = AsyncStatus.ndCanceled
 
-        Public Shared ReadOnly Property StoreFolder As String
+        Private Shared ReadOnly Property StoreFolder As String
             Get
-                Dim folder As String = Environment.GetEnvironmentVariable("NDSTORE")
-                Return Path.GetFullPath(If(String.IsNullOrEmpty(folder), Path.Combine(Path.GetTempPath(), "ndstore"), folder))
+                Dim folder As String = Environ("NDSTORE")
+                If folder = "" Then folder = Path.Combine(If(Environ("TEMP") = "", Path.GetTempPath(), Environ("TEMP")), "ndstore")
+                Return Path.GetFullPath(folder)
             End Get
         End Property
 

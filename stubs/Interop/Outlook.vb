@@ -10,7 +10,6 @@ Namespace Microsoft.Office.Interop.Outlook
 
     Public Enum OlSensitivity
         olNormal = 0
-        olPersonal = 1
         olPrivate = 2
         olConfidential = 3
     End Enum
