@@ -67,7 +67,7 @@ Public Class Host
         Dim mail As Outlook.MailItem = If(window Is Nothing, Nothing, TryCast(window.CurrentItem, Outlook.MailItem))
         Try
             Select Case parts(0)
-                Case "" 
+                Case ""
                 Case "quit"
                     Dim custom As Array = New Object() {}
                     AddIn.OnBeginShutdown(custom)
@@ -101,7 +101,9 @@ Public Class Host
                     Console.WriteLine(If(app.Active.Saved, "saved ", "not saved ") & app.Active.FullName)
                 Case "docs"
                     For Each doc As OfficeStandIn.HostDocument In app.OpenDocuments
-                        Console.WriteLine(doc.FullName & " format " & CallByName(doc, If(TypeOf doc Is Microsoft.Office.Interop.Excel.Workbook, "FileFormat", "SaveFormat"), CallType.Get) & " saved " & doc.Saved)
+                        Dim format As Object = If(TypeOf doc Is Microsoft.Office.Interop.Word.Document, CallByName(doc, "SaveFormat", CallType.Get),
+                            If(TypeOf doc Is Microsoft.Office.Interop.Excel.Workbook, CallByName(doc, "FileFormat", CallType.Get), "by name"))
+                        Console.WriteLine(doc.FullName & " format " & format.ToString() & " saved " & doc.Saved)
                     Next
                 Case "project"
                     app.VBE.VBProjects.Add(New OfficeStandIn.VBProject With {.Name = rest})
