@@ -144,7 +144,8 @@ Namespace Microsoft.Office.Core
 
         Public Function Show() As Integer
             Using dialog As New SaveFileDialog
-                dialog.InitialDirectory = Path.GetDirectoryName(InitialFileName.Replace("\"c, Path.DirectorySeparatorChar) & "x")
+                Dim initial As String = InitialFileName.Replace("\"c, Path.DirectorySeparatorChar)
+                dialog.InitialDirectory = If(initial.EndsWith(Path.DirectorySeparatorChar), initial, Path.GetDirectoryName(initial))
                 dialog.FileName = documentName
                 chosen = If(dialog.ShowDialog() = DialogResult.OK, dialog.FileName, Nothing)
             End Using
