@@ -14,7 +14,7 @@ Public Class ExcelEventHandler
     
     ''' <summary>
     ''' Only plain saves are checked. Saves that show the Save As dialog, and any version above
-    ''' OFFICE2003, return before the path test.
+    ''' OFFICE2010, return before the path test.
     ''' </summary>
     Private Sub applicationObject_WorkbookBeforeSave(ByVal Wb As Microsoft.Office.Interop.Excel.Workbook, _
                                                         ByVal SaveAsUI As Boolean, _
@@ -25,7 +25,7 @@ Public Class ExcelEventHandler
         'Außerdem wird hier in der Outlook Temp gesucht. Dort stehen alle Anhänge.
         'In Office 2007 Floss die Suche auch im ContentOutlook-Verzeichnis
         '---------------------
-        If SaveAsUI Or connectObject.GetApplicationVersion > OFFICE2003 Then Exit Sub
+        If SaveAsUI Or connectObject.GetApplicationVersion > OFFICE2010 Then Exit Sub
         ' A workbook whose path lies in either Outlook attachment temp folder has its save
         ' cancelled, so edits are not written to the temp copy.
         If InStr(Wb.Path, "Temporary Internet Files\OLK") > 0 Or InStr(Wb.Path, "Temporary Internet Files\Content.Outlook") > 0 Then

@@ -13,7 +13,7 @@ Public Class PowerpointEventHandler
     End Sub
     
     ''' <summary>
-    ''' Runs only up to OFFICE2003.
+    ''' Runs only up to OFFICE2010.
     ''' </summary>
     Private Sub applicationObject_PresentationBeforeSave(ByVal Pres As Microsoft.Office.Interop.PowerPoint.Presentation, _
                                                          ByRef Cancel As Boolean) _
@@ -23,7 +23,7 @@ Public Class PowerpointEventHandler
         'Außerdem wird hier in der Outlook Temp gesucht. Dort stehen alle Anhänge.
         'In Office 2007 Floss die Suche auch im ContentOutlook-Verzeichnis
         '------------------------
-        If connectObject.GetApplicationVersion > OFFICE2003 Then Exit Sub
+        If connectObject.GetApplicationVersion > OFFICE2010 Then Exit Sub
         ' This event has no SaveAsUI flag, so a Save As of a presentation lying in an Outlook
         ' attachment temp folder is cancelled as well as a plain save.
         If InStr(Pres.Path, "Temporary Internet Files\OLK") > 0 Or InStr(Pres.Path, "Temporary Internet Files\Content.Outlook") > 0 Then

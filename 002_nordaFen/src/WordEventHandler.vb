@@ -26,17 +26,21 @@ Public Class WordEventHandler
     End Sub
     Private Sub applicationObject_DocumentBeforeSave1(ByVal Doc As Microsoft.Office.Interop.Word.Document, ByRef SaveAsUI As Boolean, ByRef Cancel As Boolean) Handles applicationObject.DocumentBeforeSave
         Dim Ans As MsgBoxResult
-        ' Save As dialogs are left alone, and only versions up to OFFICE2003 (10) are checked
+        ' Save As dialogs are left alone, and only versions up to OFFICE2010 (14) are checked
         ' here.
-        If SaveAsUI = True Or connectObject.GetApplicationVersion() > OFFICE2003 Then
+        If SaveAsUI = True Or connectObject.GetApplicationVersion() > OFFICE2010 Then
             Exit Sub
         End If
         ' Binary comparison is case-sensitive, so the folder names must match this exact casing.
         If InStr(Doc.Path, "Temporary Internet Files\OLK", CompareMethod.Binary) > 0 Or InStr(Doc.Path, "Temporary Internet Files\Content.Outlook", CompareMethod.Binary) > 0 Then
             If nordaFenCommon.Sys.USEMACPAC = True Then
                 Ans = MsgBox("Do you want to save this document into NetDocs?", MsgBoxStyle.YesNoCancel)
-                ' Answering Yes or Cancel here lets the save go ahead; only No to both questions
+                ' Answering Yes here lets the save go ahead; Cancel, or No to both questions,
                 ' cancels it.
+                If Ans = MsgBoxResult.Cancel Then
+                    Cancel = True
+                    Exit Sub
+                End If
                 If Ans = MsgBoxResult.No Then
                     Ans = MsgBox("Do you want to save this document to ""My Documents""?", MsgBoxStyle.YesNo)
                     If Ans = MsgBoxResult.No Then

@@ -95,18 +95,22 @@ Public Class SaveTests
     End Sub
 
     <Theory>
-    <InlineData("Word", "memo.doc")>
-    <InlineData("Excel", "book.xls")>
-    <InlineData("PowerPoint", "deck.ppt")>
-    Public Sub OldVersionsDoNotSaveInOutlookAttachmentFolder(ByVal hostName As String, ByVal fileName As String)
-        Dim office As New Host(hostName, "10.0")
-        office.Execute("open " & NewFile("Temporary Internet Files\OLK12\" & fileName, "Attached"))
+    <InlineData("Word", "10.0", "OLK12", "memo.doc")>
+    <InlineData("Excel", "10.0", "OLK12", "book.xls")>
+    <InlineData("PowerPoint", "10.0", "OLK12", "deck.ppt")>
+    <InlineData("Word", "14.0", "Content.Outlook\AB12", "memo.docx")>
+    <InlineData("Excel", "12.0", "Content.Outlook\AB12", "book.xlsx")>
+    <InlineData("PowerPoint", "14.0", "Content.Outlook\AB12", "deck.pptx")>
+    Public Sub VersionsUpTo14DoNotSaveInOutlookAttachmentFolders(ByVal hostName As String, ByVal version As String, ByVal folder As String, ByVal fileName As String)
+        Dim office As New Host(hostName, version)
+        Dim attached As String = NewFile("Temporary Internet Files\" & folder & "\" & fileName, "Attached")
+        office.Execute("open " & attached)
         office.Execute("type more")
         office.Execute("save")
         office.Execute("open " & NewFile(fileName, "Local"))
         office.Execute("type more")
         office.Execute("save")
-        Assert.Equal("Attached", File.ReadAllText(Path.Combine(Work, "Temporary Internet Files/OLK12/" & fileName)))
+        Assert.Equal("Attached", File.ReadAllText(attached.Replace("\"c, "/"c)))
         Assert.Equal("Localmore", File.ReadAllText(Path.Combine(Work, fileName)))
     End Sub
 
