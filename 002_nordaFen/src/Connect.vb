@@ -197,7 +197,7 @@ Public Class Connect
             .Tag = MENUCAPTION
             .Enabled = True
             .Visible = True
-            .OnAction = "!<MyCOMAddin.Connect>"
+            .OnAction = "!<nordaFen.Connect>"
         End With
         
         Return returnObj
@@ -535,9 +535,9 @@ Public Class Connect
                 ' default to native showing a file save dialog.
                 Dim dlgFile As Microsoft.Office.Core.FileDialog = applicationObject.FileDialog(MsoFileDialogType.msoFileDialogSaveAs)
                 dlgFile.InitialFileName = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\"
-                dlgFile.Show()
-                ' Execute after Show carries out the save with the name chosen in the dialog.
-                dlgFile.Execute()
+                ' Show gives -1 when the user pressed Save; Execute then carries out the save with
+                ' the name chosen in the dialog. A cancelled dialog saves nothing.
+                If dlgFile.Show() = -1 Then dlgFile.Execute()
                 dlgFile = Nothing
             End If
             ' Returns before the temp cleanup below; this branch creates no temp files.
