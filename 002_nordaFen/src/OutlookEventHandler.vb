@@ -173,24 +173,25 @@ Public Class OutlookEventHandler
 
     ''' <summary>
     ''' A body starting with "private" or "confidential" sets the matching sensitivity. A private or
-    ''' confidential contact whose body lacks a leading "private" gets one added. Any failure ends
-    ''' the pass for this contact without rethrowing.
+    ''' confidential contact whose body starts with neither gets the word of its sensitivity added.
+    ''' Any failure ends the pass for this contact without rethrowing.
     ''' </summary>
     Private Sub ProtectContact(ByVal contact As Microsoft.Office.Interop.Outlook.ContactItem)
         If nordaFenCommon.Sys.SETPRIVATECONFCONTACT = True Then
             Dim bodyLCase As String
             Dim mustSave As Boolean = False
             Try
-                bodyLCase = LCase(contact.Body)
-                If InStr(LTrim(bodyLCase), "private") <> 1 And _
+                bodyLCase = LCase(contact.Body).TrimStart()
+                If InStr(LTrim(bodyLCase), "private") <> 1 And InStr(bodyLCase, "confidential") <> 1 And _
                     (contact.Sensitivity = Microsoft.Office.Interop.Outlook.OlSensitivity.olConfidential Or _
                      contact.Sensitivity = Microsoft.Office.Interop.Outlook.OlSensitivity.olPrivate) Then
                     ' With USECONTACTEASE on, the body is changed only for contacts whose User4 is
                     ' "Private".
                     If (nordaFenCommon.Sys.USECONTACTEASE = True And contact.User4 = "Private") Or _
                         nordaFenCommon.Sys.USECONTACTEASE = False Then
-                        bodyLCase = "private" + vbCrLf + bodyLCase
-                        contact.Body = "private" + vbCrLf + contact.Body
+                        Dim keyword As String = IIf(contact.Sensitivity = Microsoft.Office.Interop.Outlook.OlSensitivity.olConfidential, "confidential", "private")
+                        bodyLCase = keyword + vbCrLf + bodyLCase
+                        contact.Body = keyword + vbCrLf + contact.Body
                         mustSave = True
                     End If
                 ElseIf InStr(bodyLCase, "private") = 1 Then
@@ -217,48 +218,52 @@ Public Class OutlookEventHandler
     Private Sub MyTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles MyTimer.Elapsed
         If TimerMUTEX = True Then Exit Sub
         TimerMUTEX = True
-        connectObject.UpdateConfig()
-        ' Checked again after UpdateConfig, so turning sync off stops the scans while the timer
-        ' keeps ticking.
-        If nordaFenCommon.Sys.USEOUTLOOKSYNC = True Then
-            Dim olNameSpace As Microsoft.Office.Interop.Outlook.NameSpace
-            Dim path As String
-            olNameSpace = applicationObject.GetNamespace("mapi")
-            If nordaFenCommon.Sys.SETPRIVATECONFCONTACT = True Then
-                For Each path In nordaFenCommon.Sys.SETPRIVATECONFCONTACTFOLDERS
-                    Try
-                        ' "DEFAULT" means the default Contacts folder; any other entry is passed
-                        ' to GetFolderFromID as an entry ID. A failing entry is skipped and the
-                        ' rest still run.
-                        If path = "DEFAULT" Then
-                            EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderContacts))
-                        Else
-                            EnumerateFolders(olNameSpace.GetFolderFromID(path))
-                        End If
-                    Catch ex As System.Exception
-                    End Try
-                Next
-            End If
+        ' Finally frees the flag even when a scan fails, so later ticks still run.
+        Try
+            connectObject.UpdateConfig()
+            ' Checked again after UpdateConfig, so turning sync off stops the scans while the timer
+            ' keeps ticking.
+            If nordaFenCommon.Sys.USEOUTLOOKSYNC = True Then
+                Dim olNameSpace As Microsoft.Office.Interop.Outlook.NameSpace
+                Dim path As String
+                olNameSpace = applicationObject.GetNamespace("mapi")
+                If nordaFenCommon.Sys.SETPRIVATECONFCONTACT = True Then
+                    For Each path In nordaFenCommon.Sys.SETPRIVATECONFCONTACTFOLDERS
+                        Try
+                            ' "DEFAULT" means the default Contacts folder; any other entry is passed
+                            ' to GetFolderFromID as an entry ID. A failing entry is skipped and the
+                            ' rest still run.
+                            If path = "DEFAULT" Then
+                                EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderContacts))
+                            Else
+                                EnumerateFolders(olNameSpace.GetFolderFromID(path))
+                            End If
+                        Catch ex As System.Exception
+                        End Try
+                    Next
+                End If
 
-            If nordaFenCommon.Sys.SETPRIVATECONFMAIL = True Then
-                For Each path In nordaFenCommon.Sys.SETPRIVATECONFMAILFOLDERS
-                    Try
-                        ' All four defaults share one Try, so a failure in one of them skips the
-                        ' default folders after it.
-                        If path = "DEFAULT" Then
-                            EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDrafts))
-                            EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderOutbox))
-                            EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderSentMail))
-                            EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox))
-                        Else
-                            EnumerateFolders(olNameSpace.GetFolderFromID(path))
-                        End If
-                    Catch ex As System.Exception
-                    End Try
-                Next
+                If nordaFenCommon.Sys.SETPRIVATECONFMAIL = True Then
+                    For Each path In nordaFenCommon.Sys.SETPRIVATECONFMAILFOLDERS
+                        Try
+                            ' All four defaults share one Try, so a failure in one of them skips the
+                            ' default folders after it.
+                            If path = "DEFAULT" Then
+                                EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDrafts))
+                                EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderOutbox))
+                                EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderSentMail))
+                                EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox))
+                            Else
+                                EnumerateFolders(olNameSpace.GetFolderFromID(path))
+                            End If
+                        Catch ex As System.Exception
+                        End Try
+                    Next
+                End If
             End If
-        End If
-        TimerMUTEX = False
+        Finally
+            TimerMUTEX = False
+        End Try
     End Sub
 
     ''' <summary>
@@ -292,7 +297,10 @@ Public Class OutlookEventHandler
                     Try
                         mail = CType(objItem, Microsoft.Office.Interop.Outlook.MailItem)
                         If mail.Class = Microsoft.Office.Interop.Outlook.OlObjectClass.olMail Then
+                            ' A stored mail keeps the new sensitivity only once it is saved.
+                            Dim sensitivity As Microsoft.Office.Interop.Outlook.OlSensitivity = mail.Sensitivity
                             ProtectMail(mail)
+                            If mail.Sensitivity <> sensitivity Then mail.Save()
                         End If
                         Sleep(100)
                     Catch ex As System.Exception

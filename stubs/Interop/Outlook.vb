@@ -75,6 +75,10 @@ Namespace Microsoft.Office.Interop.Outlook
         Public Property Sensitivity As OlSensitivity = OlSensitivity.olNormal
         Public ReadOnly Property Attachments As New Attachments
 
+        Public Sub Save()
+            Console.WriteLine("mail saved: " & Sensitivity.ToString())
+        End Sub
+
         ''' <summary>Raises Open; True when a handler cancels it.</summary>
         Public Function OnOpen() As Boolean
             Dim cancel As Boolean = False
