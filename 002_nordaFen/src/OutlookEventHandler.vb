@@ -220,47 +220,47 @@ Public Class OutlookEventHandler
         TimerMUTEX = True
         ' Finally frees the flag even when a scan fails, so later ticks still run.
         Try
-            connectObject.UpdateConfig()
-            ' Checked again after UpdateConfig, so turning sync off stops the scans while the timer
-            ' keeps ticking.
-            If nordaFenCommon.Sys.USEOUTLOOKSYNC = True Then
-                Dim olNameSpace As Microsoft.Office.Interop.Outlook.NameSpace
-                Dim path As String
-                olNameSpace = applicationObject.GetNamespace("mapi")
-                If nordaFenCommon.Sys.SETPRIVATECONFCONTACT = True Then
-                    For Each path In nordaFenCommon.Sys.SETPRIVATECONFCONTACTFOLDERS
-                        Try
-                            ' "DEFAULT" means the default Contacts folder; any other entry is passed
-                            ' to GetFolderFromID as an entry ID. A failing entry is skipped and the
-                            ' rest still run.
-                            If path = "DEFAULT" Then
-                                EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderContacts))
-                            Else
-                                EnumerateFolders(olNameSpace.GetFolderFromID(path))
-                            End If
-                        Catch ex As System.Exception
-                        End Try
-                    Next
-                End If
-
-                If nordaFenCommon.Sys.SETPRIVATECONFMAIL = True Then
-                    For Each path In nordaFenCommon.Sys.SETPRIVATECONFMAILFOLDERS
-                        Try
-                            ' All four defaults share one Try, so a failure in one of them skips the
-                            ' default folders after it.
-                            If path = "DEFAULT" Then
-                                EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDrafts))
-                                EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderOutbox))
-                                EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderSentMail))
-                                EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox))
-                            Else
-                                EnumerateFolders(olNameSpace.GetFolderFromID(path))
-                            End If
-                        Catch ex As System.Exception
-                        End Try
-                    Next
-                End If
+        connectObject.UpdateConfig()
+        ' Checked again after UpdateConfig, so turning sync off stops the scans while the timer
+        ' keeps ticking.
+        If nordaFenCommon.Sys.USEOUTLOOKSYNC = True Then
+            Dim olNameSpace As Microsoft.Office.Interop.Outlook.NameSpace
+            Dim path As String
+            olNameSpace = applicationObject.GetNamespace("mapi")
+            If nordaFenCommon.Sys.SETPRIVATECONFCONTACT = True Then
+                For Each path In nordaFenCommon.Sys.SETPRIVATECONFCONTACTFOLDERS
+                    Try
+                        ' "DEFAULT" means the default Contacts folder; any other entry is passed
+                        ' to GetFolderFromID as an entry ID. A failing entry is skipped and the
+                        ' rest still run.
+                        If path = "DEFAULT" Then
+                            EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderContacts))
+                        Else
+                            EnumerateFolders(olNameSpace.GetFolderFromID(path))
+                        End If
+                    Catch ex As System.Exception
+                    End Try
+                Next
             End If
+
+            If nordaFenCommon.Sys.SETPRIVATECONFMAIL = True Then
+                For Each path In nordaFenCommon.Sys.SETPRIVATECONFMAILFOLDERS
+                    Try
+                        ' All four defaults share one Try, so a failure in one of them skips the
+                        ' default folders after it.
+                        If path = "DEFAULT" Then
+                            EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDrafts))
+                            EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderOutbox))
+                            EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderSentMail))
+                            EnumerateFolders(olNameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox))
+                        Else
+                            EnumerateFolders(olNameSpace.GetFolderFromID(path))
+                        End If
+                    Catch ex As System.Exception
+                    End Try
+                Next
+            End If
+        End If
         Finally
             TimerMUTEX = False
         End Try
