@@ -12,7 +12,6 @@ Public Module AssemblyInfoAccessor
         ' Resolved through this module's own type so the add-in's assembly is read, not whichever
         ' process hosts it.
         Dim thisAssembly As Assembly = GetType(AssemblyInfoAccessor).Assembly
-        Dim name As String = thisAssembly.GetName().Name
         Dim title As String = My.Application.Info.Title
         ' The IsDefined check means GetCustomAttribute only runs when the attribute exists.
         If Attribute.IsDefined(thisAssembly, GetType(AssemblyTitleAttribute)) Then
@@ -28,7 +27,6 @@ Public Module AssemblyInfoAccessor
 
     Public Function GetProductName() As String
         Dim thisAssembly As Assembly = GetType(AssemblyInfoAccessor).Assembly
-        Dim name As String = thisAssembly.GetName().Name
         Dim productName As String = My.Application.Info.ProductName
         If Attribute.IsDefined(thisAssembly, GetType(AssemblyProductAttribute)) Then
             Dim attr = Attribute.GetCustomAttribute(thisAssembly, GetType(AssemblyProductAttribute))
@@ -42,13 +40,11 @@ Public Module AssemblyInfoAccessor
 
     Public Function GetVersion() As String
         Dim thisAssembly As Assembly = GetType(AssemblyInfoAccessor).Assembly
-        Dim version As String = thisAssembly.GetName().Version.ToString()
-        Return version
+        Return thisAssembly.GetName().Version.ToString()
     End Function
 
     Public Function GetCopyright() As String
         Dim thisAssembly As Assembly = GetType(AssemblyInfoAccessor).Assembly
-        Dim name As String = thisAssembly.GetName().Name
         Dim copyright As String = My.Application.Info.Copyright
         If Attribute.IsDefined(thisAssembly, GetType(AssemblyCopyrightAttribute)) Then
             Dim attr = Attribute.GetCustomAttribute(thisAssembly, GetType(AssemblyCopyrightAttribute))
@@ -62,7 +58,6 @@ Public Module AssemblyInfoAccessor
 
     Public Function GetDescription() As String
         Dim thisAssembly As Assembly = GetType(AssemblyInfoAccessor).Assembly
-        Dim name As String = thisAssembly.GetName().Name
         Dim description As String = My.Application.Info.Description
         If Attribute.IsDefined(thisAssembly, GetType(AssemblyDescriptionAttribute)) Then
             Dim attr = Attribute.GetCustomAttribute(thisAssembly, GetType(AssemblyDescriptionAttribute))
@@ -76,7 +71,6 @@ Public Module AssemblyInfoAccessor
 
     Public Function GetCompanyName() As String
         Dim thisAssembly As Assembly = GetType(AssemblyInfoAccessor).Assembly
-        Dim name As String = thisAssembly.GetName().Name
         Dim companyName As String = My.Application.Info.CompanyName
         If Attribute.IsDefined(thisAssembly, GetType(AssemblyCompanyAttribute)) Then
             Dim attr = Attribute.GetCustomAttribute(thisAssembly, GetType(AssemblyCompanyAttribute))
@@ -92,7 +86,6 @@ Public Module AssemblyInfoAccessor
         Dim thisAssembly As Assembly = GetType(AssemblyInfoAccessor).Assembly
         ' The full display name includes the name, version, culture and public key token, not only
         ' the simple name.
-        Dim name As String = thisAssembly.FullName
-        Return name
+        Return thisAssembly.FullName
     End Function
 End Module
