@@ -24,7 +24,7 @@ Public Class WordEventHandler
             applicationObject.CustomizationContext = applicationObject.NormalTemplate
         End If
     End Sub
-    Private Sub applicationObject_DocumentBeforeSave1(ByVal Doc As Microsoft.Office.Interop.Word.Document, ByRef SaveAsUI As Boolean, ByRef Cancel As Boolean) Handles applicationObject.DocumentBeforeSave
+    Private Sub applicationObject_DocumentBeforeSave(ByVal Doc As Microsoft.Office.Interop.Word.Document, ByRef SaveAsUI As Boolean, ByRef Cancel As Boolean) Handles applicationObject.DocumentBeforeSave
         Dim Ans As MsgBoxResult
         ' Save As dialogs are left alone, and only versions up to OFFICE2010 (14) are checked
         ' here.
