@@ -213,13 +213,12 @@ Public Class Connect
         Dim ii As Integer
         Dim attempts As Integer
         
-        ' OFFICE2003 is used here only as the count 10: at most 10 passes, each checking the first
-        ' 10 controls.
-        attempts = OFFICE2003
+        ' At most 10 passes, each checking the first 10 controls.
+        attempts = 10
         ' Restarts the scan after every deletion because the indexes shift. Stops after a pass
         ' that finds nothing, so three copies take four passes.
         Do
-            ii = OFFICE2003
+            ii = 10
             bFound = False
             For i = 1 To commandBarContainer.Controls.Count
                 If commandBarContainer.Controls(i).Caption = MENUCAPTION Then
@@ -288,7 +287,7 @@ Public Class Connect
                                             & " to DOCX OpenXML format?", vbYesNoCancel, "nordaFen")
                         Case vbYes
                             ' 12 is the format code GetWordFileExtension maps to "docx".
-                            formatDefault = OFFICE2007
+                            formatDefault = 12
                             extensionDefault = "docx"
                         Case vbNo
                         Case vbCancel
@@ -842,7 +841,7 @@ Public Class Connect
                 Return "xlsx"
             Case 50
                 Return "xlsb"
-            Case 56, 39, 16, 43, 39, 33, 29, 27, -4143
+            Case 56, 39, 16, 43, 33, 29, 27, -4143
                 Return "xls"
             Case 35
                 Return "xlw"
