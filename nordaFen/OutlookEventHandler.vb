@@ -182,7 +182,7 @@ Public Class OutlookEventHandler
             Dim mustSave As Boolean = False
             Try
                 bodyLCase = LCase(contact.Body).TrimStart()
-                If InStr(LTrim(bodyLCase), "private") <> 1 And InStr(bodyLCase, "confidential") <> 1 And _
+                If InStr(bodyLCase, "private") <> 1 And InStr(bodyLCase, "confidential") <> 1 And _
                     (contact.Sensitivity = Microsoft.Office.Interop.Outlook.OlSensitivity.olConfidential Or _
                      contact.Sensitivity = Microsoft.Office.Interop.Outlook.OlSensitivity.olPrivate) Then
                     ' With USECONTACTEASE on, the body is changed only for contacts whose User4 is
